@@ -195,11 +195,6 @@ Public Class BelvaDor
             Dim TONodeH As XmlNode = TODocHXMLdoc.DocumentElement.SelectSingleNode("//TransferOutCopy/TransferOut")
 
             RowNo = "5"
-            HtToParameter.Add("ToDate", Print_TransactionDate)
-            HtToParameter.Add("ToNumber", Print_TransactionNumber)
-            HtToParameter.Add("ToStore", Print_ToStoreCode)
-            HtToParameter.Add("FromStore", Print_StoreCode)
-            HtToParameter.Add("ToSeries", Print_TransactionSeries)
 
             Dim TODoc As String = Web.Util4TOPrint.ToPrintHelper.GetTransferOutCopyDetail4Print(con, HtToParameter, 0, Precision, precision4qty)
 
@@ -667,7 +662,7 @@ Public Class BelvaDor
 
             ' fl is reused for the footer text from the TOutFooterMsg option, since the file path
             ' is no longer needed.
-            fl = GetOptionValue4ParamKey("TOutFooterMsg", CInt(TOFromStoreCode), con, Nothing)
+            fl = GetOptionValue4ParamKey("TOutFooterMsg", Print_StoreCode, con, Nothing)
             sw.WriteLine(fl)
 
             If HOAddress <> "" Then
