@@ -301,7 +301,7 @@ Public Class BelvaDor
                     If FromStoreXmlNode.Attributes("Address2").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address2").Value IsNot Nothing Then
                         sw.WriteLine("".PadRight(40) & ChrW(27) & "E" & Chr(1) & [Type].ToString.PadRight(25) & ChrW(27) & "F" & FromStoreXmlNode.Attributes("Address2").Value)
                     Else
-                        sw.WriteLine(ChrW(27) & "E" & Chr(1) & AlignLine & ChrW(27) & "F" & [Type].ToString.PadLeft(pagewidth / 2 + [Type].ToString.Length / 2) & ChrW(27) & "F")
+                        sw.WriteLine(ChrW(27) & "E" & Chr(1) & [Type].ToString.PadLeft(pagewidth / 2 + [Type].ToString.Length / 2) & ChrW(27) & "F")
                     End If
                 End If
             End If
@@ -490,10 +490,10 @@ Public Class BelvaDor
             Dim GrossAmount As Double
             For Each row In TONode
 
-                ' Each field is cut with Left before padding so a long value cannot shift later
-                ' columns; an amount of "123456.78" prints as "123456.7". Every row ends with a
-                ' newline inside StrData, so the WriteLine after the loop adds one blank line. An
-                ' empty detail list writes just that blank line.
+                ' Each field but the last, the amount, is cut with Left before padding so a long
+                ' value cannot shift later columns. Every row ends with a newline inside StrData,
+                ' so the WriteLine after the loop adds one blank line. An empty detail list writes
+                ' just that blank line.
                 StrData = StrData & (Left(row.Attributes("SNo").Value, 4)).PadRight(4) & " "
                 StrData = StrData & (Left(row.Attributes("ProductCode").Value, 10)).PadRight(10) & " "
                 StrData = StrData & (Left(row.Attributes("ProductName").Value, 35)).PadRight(35) & " "
@@ -502,7 +502,7 @@ Public Class BelvaDor
                 StrData = StrData & (Left(row.Attributes("Size").Value, 8)).PadLeft(8) & " "
                 StrData = StrData & (Left(row.Attributes("Quantity").Value, 5)).PadLeft(5) & " "
                 StrData = StrData & (Left(row.Attributes("MRP").Value, 8)).PadLeft(8) & " "
-                StrData = StrData & (Left(row.Attributes("GrossAmount").Value, 8)).PadLeft(8) & vbNewLine
+                StrData = StrData & (row.Attributes("GrossAmount").Value).PadLeft(8) & vbNewLine
             Next
             sw.WriteLine(StrData)
             sw.WriteLine(DashLine)
@@ -513,7 +513,8 @@ Public Class BelvaDor
 
             ' The quantity total comes from the header's NetQuantity, not from the rows. The
             ' amount total is summed again from the detail XML through the tables ReadXml infers
-            ' from it, and rows with an empty GrossAmount are skipped.
+            ' from it, and rows with an empty GrossAmount are skipped. An empty detail list infers
+            ' no table, and the total is 0.
             Dim TotalQty As Double = CDbl(TONodeH.Attributes("NetQuantity").Value)
             ' "Total" fills 71 columns, the quantity 5 and the amount 18, so the amount ends at
             ' column 94. For example, 12345.5 prints as "12,345.50". A quantity wider than 5
@@ -525,11 +526,13 @@ Public Class BelvaDor
             DataSet_AccessCard.ReadXml(fileReader)
             Dim nettotal As Double = 0
             Dim counter As Integer
-            For counter = 0 To DataSet_AccessCard.Tables(0).Rows.Count - 1
-                If DataSet_AccessCard.Tables(0).Rows(counter).Item("GrossAmount").ToString <> "" Then
-                    nettotal = nettotal + DataSet_AccessCard.Tables(0).Rows(counter).Item("GrossAmount")
-                End If
-            Next
+            If DataSet_AccessCard.Tables.Count > 0 Then
+                For counter = 0 To DataSet_AccessCard.Tables(0).Rows.Count - 1
+                    If DataSet_AccessCard.Tables(0).Rows(counter).Item("GrossAmount").ToString <> "" Then
+                        nettotal = nettotal + DataSet_AccessCard.Tables(0).Rows(counter).Item("GrossAmount")
+                    End If
+                Next
+            End If
             StrData = StrData & Format(nettotal, "##,##0.00").ToString.PadLeft(18)
             sw.WriteLine(ChrW(27) & "E" & Chr(1) & StrData & ChrW(27) & "F")
             sw.WriteLine(DashLine)
@@ -614,9 +617,10 @@ Public Class BelvaDor
             sw.Write(ChrW(27) & "E" & Chr(1) & StrData & ChrW(27) & "F" & vbNewLine)
 
             StrData = ""
-            ' A zero VAT total leaves an empty line here.
+            ' A zero VAT total leaves an empty line here. Otherwise the rows' rates are listed
+            ' once each, joined by "/".
             If CDbl(TONodeH.Attributes("TotVat").Value) <> 0 Then
-                StrData = row.Attributes("TaxPercentage").Value & "           : " & TONodeH.Attributes("TotVat").Value
+                StrData = String.Join("/", TONode.Cast(Of XmlNode).Select(Function(n) n.Attributes("TaxPercentage").Value).Distinct) & "           : " & TONodeH.Attributes("TotVat").Value
             End If
             sw.WriteLine(StrData)
             sw.WriteLine("")

@@ -35,7 +35,9 @@ Public Class TestSite
                  <TransferOutDetail FromStore="11" ToSeries="TO" ToNumber="15" SNo="1" ProductCode="P100" ProductName="Shirt"
                      Color="Blue" Size="40" Quantity="2" MRP="500" GrossAmount="1000" TaxPercentage="5%"/>
                  <TransferOutDetail FromStore="11" ToSeries="TO" ToNumber="15" SNo="2" ProductCode="P200" ProductName="Scarf"
-                     Color="Red" Size="Free" Quantity="1" MRP="600" GrossAmount="600" TaxPercentage="5%"/>
+                     Color="Red" Size="Free" Quantity="1" MRP="600" GrossAmount="600" TaxPercentage="12%"/>
+                 <TransferOut FromStore="11" ToStore="12" ToSeries="TO" ToNumber="16" ToDate="2026-12-01" NetQuantity="0"
+                     UserName="tester" TotVat="10" Remarks=""/>
                  <Option ParamKey="TOutFooterMsg" StoreCode="11" Value="North footer"/>
                  <Option ParamKey="TOutFooterMsg" StoreCode="12" Value="South footer"/>
              </Shopaid>.Save(Path.Combine(Folder, "App_Data", "Shopaid.xml"))
@@ -48,11 +50,12 @@ Public Class TestSite
         End Get
     End Property
 
-    ''' <summary>Prints TO15 from store 11 to toStore and returns CreatePrint's value and the file's lines.</summary>
-    Public Function Print(toStore As Integer, ByRef lines As String()) As String
+    ''' <summary>Prints TO number, 15 unless given, from store 11 to toStore and returns CreatePrint's value and the file's lines.</summary>
+    Public Function Print(toStore As Integer, ByRef lines As String(), Optional number As Integer = 15) As String
         Dim prints As String = Path.Combine(Folder, "prints")
-        Dim result As String = Host.Print(11, toStore, #12/1/2026#, "TO", 15, prints, "")
-        lines = If(File.Exists(Path.Combine(prints, "TO15.Txt")), File.ReadAllLines(Path.Combine(prints, "TO15.Txt")), New String() {})
+        Dim result As String = Host.Print(11, toStore, #12/1/2026#, "TO", number, prints, "")
+        Dim printed As String = Path.Combine(prints, "TO" & number & ".Txt")
+        lines = If(File.Exists(printed), File.ReadAllLines(printed), New String() {})
         Return result
     End Function
 
@@ -92,7 +95,7 @@ Public Class BelvaDorTests
             Bold & "ACKNOWLEDGEMENT" & EndBold,
             "South Shop (SS)",
             "2 South Street,".PadRight(58) & "Test Client",
-            "5%           : 80.00",
+            "5%/12%           : 80.00",
             "Remarks :Handle with care",
             "Terms line one",
             "Terms line two",
@@ -103,6 +106,13 @@ Public Class BelvaDorTests
             at = Array.IndexOf(lines, line, at)
             Assert.True(at >= 0, "Missing or out of order: " & line)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub DocumentWithoutRowsPrintsItsTaxTotal()
+        Dim lines As String() = Nothing
+        Assert.Equal("1", Site.Print(12, lines, 16))
+        Assert.Contains("           : 10.00", lines)
     End Sub
 
     <Fact>
