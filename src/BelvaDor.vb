@@ -205,22 +205,11 @@ Public Class BelvaDor
 
 
             RowNo = "6"
-            Dim ToStoreXML As String = Web.eshopaidTransferoutFormats.TransferoutHelper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", CStr(Print_StoreCode))
-            Dim ToStoreXMLdoc As XmlDocument
+            Dim FromStoreXML As String = Web.eshopaidTransferoutFormats.TransferoutHelper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", CStr(Print_StoreCode))
+            Dim FromStoreXMLdoc As XmlDocument
             ' Any reply without a StoreDetails element is treated as error text and thrown with
             ' the procedure name. It reaches the caller through the returned message under stage
             ' 6.
-            If ToStoreXML.Contains("<StoreDetails>") Then
-                ToStoreXMLdoc = New XmlDocument
-                ToStoreXMLdoc.LoadXml(ToStoreXML)
-            Else
-                Throw New ApplicationException(ToStoreXML & "-" & "ssp_GetStoreDetails4PrintOut")
-            End If
-            Dim ToStoreXmlNode As XmlNode = ToStoreXMLdoc.SelectSingleNode("//StoreDetails/Store")
-
-
-            Dim FromStoreXML As String = Web.eshopaidTransferoutFormats.TransferoutHelper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", CStr(Print_ToStoreCode))
-            Dim FromStoreXMLdoc As XmlDocument = Nothing
             If FromStoreXML.Contains("<StoreDetails>") Then
                 FromStoreXMLdoc = New XmlDocument
                 FromStoreXMLdoc.LoadXml(FromStoreXML)
@@ -228,6 +217,17 @@ Public Class BelvaDor
                 Throw New ApplicationException(FromStoreXML & "-" & "ssp_GetStoreDetails4PrintOut")
             End If
             Dim FromStoreXmlNode As XmlNode = FromStoreXMLdoc.SelectSingleNode("//StoreDetails/Store")
+
+
+            Dim ToStoreXML As String = Web.eshopaidTransferoutFormats.TransferoutHelper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", CStr(Print_ToStoreCode))
+            Dim ToStoreXMLdoc As XmlDocument = Nothing
+            If ToStoreXML.Contains("<StoreDetails>") Then
+                ToStoreXMLdoc = New XmlDocument
+                ToStoreXMLdoc.LoadXml(ToStoreXML)
+            Else
+                Throw New ApplicationException(ToStoreXML & "-" & "ssp_GetStoreDetails4PrintOut")
+            End If
+            Dim ToStoreXmlNode As XmlNode = ToStoreXMLdoc.SelectSingleNode("//StoreDetails/Store")
 
             RowNo = "7"
             If System.IO.Directory.Exists(Print_FilePath) = False Then System.IO.Directory.CreateDirectory(Print_FilePath)
@@ -251,109 +251,109 @@ Public Class BelvaDor
             ' Every store attribute read here must exist on the Store node. Attributes returns
             ' Nothing for an absent name, and reading Value then throws, which ends the print with
             ' the stage 8 message.
-            If ToStoreXmlNode.Attributes("StoreAbbrevation").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("StoreAbbrevation").Value <> "" Then
+            If FromStoreXmlNode.Attributes("StoreAbbrevation").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("StoreAbbrevation").Value <> "" Then
                 Dim heading As New StringBuilder
 
-                If FromStoreXmlNode.Attributes("StoreAbbrevation").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("StoreAbbrevation").Value <> "" Then
+                If ToStoreXmlNode.Attributes("StoreAbbrevation").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("StoreAbbrevation").Value <> "" Then
                     ' The store blocks are printed side by side. The first store's text is padded
                     ' to 65 columns and the second store's text starts at column 66. PadRight
                     ' never truncates, so a left text longer than 65 pushes the right column
                     ' further out.
-                    heading.Append(ToStoreXmlNode.Attributes("StoreName").Value & " (" & ToStoreXmlNode.Attributes("StoreAbbrevation").Value & ")")
-                    sw.WriteLine(ChrW(27) & "E" & Chr(1) & heading.ToString.PadRight(65) & FromStoreXmlNode.Attributes("StoreName").Value & "(" & FromStoreXmlNode.Attributes("StoreAbbrevation").Value & ")" & ChrW(27) & "F")
+                    heading.Append(FromStoreXmlNode.Attributes("StoreName").Value & " (" & FromStoreXmlNode.Attributes("StoreAbbrevation").Value & ")")
+                    sw.WriteLine(ChrW(27) & "E" & Chr(1) & heading.ToString.PadRight(65) & ToStoreXmlNode.Attributes("StoreName").Value & "(" & ToStoreXmlNode.Attributes("StoreAbbrevation").Value & ")" & ChrW(27) & "F")
                 Else
-                    heading.Append(ToStoreXmlNode.Attributes("StoreName").Value & " (" & ToStoreXmlNode.Attributes("StoreAbbrevation").Value & ")")
-                    sw.WriteLine(ChrW(27) & "E" & Chr(1) & heading.ToString.PadRight(65) & FromStoreXmlNode.Attributes("StoreName").Value & ChrW(27) & "F")
+                    heading.Append(FromStoreXmlNode.Attributes("StoreName").Value & " (" & FromStoreXmlNode.Attributes("StoreAbbrevation").Value & ")")
+                    sw.WriteLine(ChrW(27) & "E" & Chr(1) & heading.ToString.PadRight(65) & ToStoreXmlNode.Attributes("StoreName").Value & ChrW(27) & "F")
                 End If
             End If
 
             ' In Visual Basic a Nothing string compares equal to "", so the <> "" test already
             ' treats a missing value and an empty one alike.
-            If ToStoreXmlNode.Attributes("Address1").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address1").Value IsNot Nothing Then
+            If FromStoreXmlNode.Attributes("Address1").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address1").Value IsNot Nothing Then
                 Dim heading As New StringBuilder
-                heading.Append(ToStoreXmlNode.Attributes("Address1").Value & ",")
-                If FromStoreXmlNode.Attributes("Address1").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address1").Value IsNot Nothing Then
-                    sw.WriteLine(heading.ToString.PadRight(65) & FromStoreXmlNode.Attributes("Address1").Value)
+                heading.Append(FromStoreXmlNode.Attributes("Address1").Value & ",")
+                If ToStoreXmlNode.Attributes("Address1").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address1").Value IsNot Nothing Then
+                    sw.WriteLine(heading.ToString.PadRight(65) & ToStoreXmlNode.Attributes("Address1").Value)
                 Else
                     sw.WriteLine(heading.ToString.PadRight(65))
                 End If
             Else
-                If FromStoreXmlNode.Attributes("Address1").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address1").Value IsNot Nothing Then
-                    sw.WriteLine("".PadRight(65) & FromStoreXmlNode.Attributes("Address1").Value)
+                If ToStoreXmlNode.Attributes("Address1").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address1").Value IsNot Nothing Then
+                    sw.WriteLine("".PadRight(65) & ToStoreXmlNode.Attributes("Address1").Value)
                 End If
             End If
-            If ToStoreXmlNode.Attributes("Address2").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Address2").Value <> "" Then
+            If FromStoreXmlNode.Attributes("Address2").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Address2").Value <> "" Then
                 Dim heading As New StringBuilder
 
                 ' The document type is printed in bold from column 41, between the two address
                 ' columns, and only when Type is set.
                 If [Type] <> "" Then
-                    heading.Append(ToStoreXmlNode.Attributes("Address2").Value & ",")
+                    heading.Append(FromStoreXmlNode.Attributes("Address2").Value & ",")
 
-                    If FromStoreXmlNode.Attributes("Address2").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address2").Value IsNot Nothing Then
-                        sw.WriteLine(heading.ToString.PadRight(40) & ChrW(27) & "E" & Chr(1) & [Type].PadRight(25) & ChrW(27) & "F" & FromStoreXmlNode.Attributes("Address2").Value)
+                    If ToStoreXmlNode.Attributes("Address2").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address2").Value IsNot Nothing Then
+                        sw.WriteLine(heading.ToString.PadRight(40) & ChrW(27) & "E" & Chr(1) & [Type].PadRight(25) & ChrW(27) & "F" & ToStoreXmlNode.Attributes("Address2").Value)
                     Else
                         sw.WriteLine(heading.ToString.PadRight(40) & ChrW(27) & "E" & Chr(1) & [Type].PadRight(20) & ChrW(27) & "F")
                     End If
                 End If
             Else
                 If [Type] <> "" Then
-                    If FromStoreXmlNode.Attributes("Address2").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address2").Value IsNot Nothing Then
-                        sw.WriteLine("".PadRight(40) & ChrW(27) & "E" & Chr(1) & [Type].ToString.PadRight(25) & ChrW(27) & "F" & FromStoreXmlNode.Attributes("Address2").Value)
+                    If ToStoreXmlNode.Attributes("Address2").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address2").Value IsNot Nothing Then
+                        sw.WriteLine("".PadRight(40) & ChrW(27) & "E" & Chr(1) & [Type].ToString.PadRight(25) & ChrW(27) & "F" & ToStoreXmlNode.Attributes("Address2").Value)
                     Else
                         sw.WriteLine(ChrW(27) & "E" & Chr(1) & [Type].ToString.PadLeft(pagewidth / 2 + [Type].ToString.Length / 2) & ChrW(27) & "F")
                     End If
                 End If
             End If
-            If ToStoreXmlNode.Attributes("Address3").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Address3").Value <> "" Then
+            If FromStoreXmlNode.Attributes("Address3").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Address3").Value <> "" Then
                 Dim heading As New StringBuilder
-                heading.Append(ToStoreXmlNode.Attributes("Address3").Value)
-                If FromStoreXmlNode.Attributes("Address3").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address3").Value IsNot Nothing Then
-                    sw.WriteLine(heading.ToString.PadRight(60) & FromStoreXmlNode.Attributes("Address3").Value)
+                heading.Append(FromStoreXmlNode.Attributes("Address3").Value)
+                If ToStoreXmlNode.Attributes("Address3").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address3").Value IsNot Nothing Then
+                    sw.WriteLine(heading.ToString.PadRight(60) & ToStoreXmlNode.Attributes("Address3").Value)
                 Else
                     sw.WriteLine(heading.ToString.PadRight(40))
                 End If
             Else
-                If FromStoreXmlNode.Attributes("Address3").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address3").Value IsNot Nothing Then
-                    sw.WriteLine("".PadRight(60) & FromStoreXmlNode.Attributes("Address3").Value)
+                If ToStoreXmlNode.Attributes("Address3").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address3").Value IsNot Nothing Then
+                    sw.WriteLine("".PadRight(60) & ToStoreXmlNode.Attributes("Address3").Value)
                 End If
             End If
-            If ToStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CityName").Value <> "" AndAlso ToStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Pincode").Value <> "" Then
+            If FromStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CityName").Value <> "" AndAlso FromStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Pincode").Value <> "" Then
                 Dim heading As New StringBuilder
-                heading.Append(ToStoreXmlNode.Attributes("CityName").Value)
-                heading.Append(" - " & ToStoreXmlNode.Attributes("Pincode").Value)
-                If FromStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CityName").Value <> "" AndAlso FromStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Pincode").Value <> "" Then
+                heading.Append(FromStoreXmlNode.Attributes("CityName").Value)
+                heading.Append(" - " & FromStoreXmlNode.Attributes("Pincode").Value)
+                If ToStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CityName").Value <> "" AndAlso ToStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Pincode").Value <> "" Then
                     ' The "(Copy for Sales Tax Purpose)" caption starts at column 31 on the city
                     ' line. When neither store has a city or a pincode, both the line and the
                     ' caption are left out.
-                    sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & FromStoreXmlNode.Attributes("CityName").Value & " - " & FromStoreXmlNode.Attributes("Pincode").Value)
+                    sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & ToStoreXmlNode.Attributes("CityName").Value & " - " & ToStoreXmlNode.Attributes("Pincode").Value)
                 Else
                     sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)")
                 End If
             Else
-                If ToStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CityName").Value <> "" Then
+                If FromStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CityName").Value <> "" Then
                     Dim heading As New StringBuilder
-                    heading.Append(ToStoreXmlNode.Attributes("CityName").Value)
-                    If FromStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CityName").Value <> "" Then
-                        sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & FromStoreXmlNode.Attributes("CityName").Value)
+                    heading.Append(FromStoreXmlNode.Attributes("CityName").Value)
+                    If ToStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CityName").Value <> "" Then
+                        sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & ToStoreXmlNode.Attributes("CityName").Value)
                     Else
                         sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)")
                     End If
                 Else
-                    If FromStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CityName").Value <> "" Then
-                        sw.WriteLine("".PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & FromStoreXmlNode.Attributes("CityName").Value)
+                    If ToStoreXmlNode.Attributes("CityName").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CityName").Value <> "" Then
+                        sw.WriteLine("".PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & ToStoreXmlNode.Attributes("CityName").Value)
                     Else
-                        If ToStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Pincode").Value <> "" Then
+                        If FromStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Pincode").Value <> "" Then
                             Dim heading As New StringBuilder
-                            heading.Append("Pincode - " & ToStoreXmlNode.Attributes("Pincode").Value)
-                            If FromStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Pincode").Value <> "" Then
-                                sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & "Pincode - " & FromStoreXmlNode.Attributes("Pincode").Value)
+                            heading.Append("Pincode - " & FromStoreXmlNode.Attributes("Pincode").Value)
+                            If ToStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Pincode").Value <> "" Then
+                                sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & "Pincode - " & ToStoreXmlNode.Attributes("Pincode").Value)
                             Else
                                 sw.WriteLine(heading.ToString.PadRight(30) & "(Copy for Sales Tax Purpose)")
                             End If
                         Else
-                            If FromStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Pincode").Value <> "" Then
-                                sw.WriteLine("".PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & "Pincode - " & FromStoreXmlNode.Attributes("Pincode").Value)
+                            If ToStoreXmlNode.Attributes("Pincode").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Pincode").Value <> "" Then
+                                sw.WriteLine("".PadRight(30) & "(Copy for Sales Tax Purpose)".PadRight(35) & "Pincode - " & ToStoreXmlNode.Attributes("Pincode").Value)
                             End If
                         End If
                     End If
@@ -361,87 +361,87 @@ Public Class BelvaDor
             End If
             ' The combined "Phone : landline/mobile" form is used only when both numbers exist on
             ' the first store. Otherwise the mobile number is checked before the landline.
-            If ToStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("LandLine").Value <> "" AndAlso ToStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Mobile").Value <> "" Then
+            If FromStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("LandLine").Value <> "" AndAlso FromStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Mobile").Value <> "" Then
                 Dim heading As New StringBuilder
-                heading.Append("Phone : " & ToStoreXmlNode.Attributes("LandLine").Value)
-                heading.Append("/" & ToStoreXmlNode.Attributes("Mobile").Value)
-                If FromStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("LandLine").Value <> "" AndAlso FromStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Mobile").Value <> "" Then
-                    sw.WriteLine(heading.ToString.PadRight(65) & "Phone : " & FromStoreXmlNode.Attributes("LandLine").Value & "/" & FromStoreXmlNode.Attributes("Mobile").Value)
+                heading.Append("Phone : " & FromStoreXmlNode.Attributes("LandLine").Value)
+                heading.Append("/" & FromStoreXmlNode.Attributes("Mobile").Value)
+                If ToStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("LandLine").Value <> "" AndAlso ToStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Mobile").Value <> "" Then
+                    sw.WriteLine(heading.ToString.PadRight(65) & "Phone : " & ToStoreXmlNode.Attributes("LandLine").Value & "/" & ToStoreXmlNode.Attributes("Mobile").Value)
                 Else
                     sw.WriteLine(heading.ToString.PadRight(65))
                 End If
             Else
-                If ToStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Mobile").Value <> "" Then
+                If FromStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Mobile").Value <> "" Then
                     Dim heading As New StringBuilder
-                    If FromStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Mobile").Value <> "" Then
-                        heading.Append("Mobile :" & ToStoreXmlNode.Attributes("Mobile").Value)
-                        sw.WriteLine(heading.ToString.PadRight(65) & "Mobile : " & FromStoreXmlNode.Attributes("Mobile").Value)
+                    If ToStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Mobile").Value <> "" Then
+                        heading.Append("Mobile :" & FromStoreXmlNode.Attributes("Mobile").Value)
+                        sw.WriteLine(heading.ToString.PadRight(65) & "Mobile : " & ToStoreXmlNode.Attributes("Mobile").Value)
                     Else
-                        heading.Append("Mobile :" & ToStoreXmlNode.Attributes("Mobile").Value)
+                        heading.Append("Mobile :" & FromStoreXmlNode.Attributes("Mobile").Value)
                         sw.WriteLine(heading.ToString.PadRight(65))
                     End If
                 Else
-                    If ToStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("LandLine").Value <> "" Then
+                    If FromStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("LandLine").Value <> "" Then
                         Dim heading As New StringBuilder
-                        heading.Append("Phone :" & ToStoreXmlNode.Attributes("LandLine").Value)
-                        If FromStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("LandLine").Value <> "" Then
-                            sw.WriteLine(heading.ToString.PadRight(65) & "Phone :" & FromStoreXmlNode.Attributes("LandLine").Value)
+                        heading.Append("Phone :" & FromStoreXmlNode.Attributes("LandLine").Value)
+                        If ToStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("LandLine").Value <> "" Then
+                            sw.WriteLine(heading.ToString.PadRight(65) & "Phone :" & ToStoreXmlNode.Attributes("LandLine").Value)
                         Else
                             sw.WriteLine(heading.ToString.PadRight(65))
                         End If
                     Else
-                        If FromStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("Mobile").Value <> "" Then
-                            sw.WriteLine("".PadRight(65) & "Mobile : " & FromStoreXmlNode.Attributes("Mobile").Value)
+                        If ToStoreXmlNode.Attributes("Mobile").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("Mobile").Value <> "" Then
+                            sw.WriteLine("".PadRight(65) & "Mobile : " & ToStoreXmlNode.Attributes("Mobile").Value)
                         Else
-                            If FromStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("LandLine").Value <> "" Then
-                                sw.WriteLine("".PadRight(65) & "Phone : " & FromStoreXmlNode.Attributes("LandLine").Value)
+                            If ToStoreXmlNode.Attributes("LandLine").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("LandLine").Value <> "" Then
+                                sw.WriteLine("".PadRight(65) & "Phone : " & ToStoreXmlNode.Attributes("LandLine").Value)
                             End If
                         End If
                     End If
                 End If
             End If
-            If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" AndAlso ToStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
+            If FromStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("TINNumber").Value <> "" AndAlso FromStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
                 Dim heading As New StringBuilder
-                If FromStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("TINNumber").Value <> "" AndAlso FromStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
-                    heading.Append("TIN Number : " & ToStoreXmlNode.Attributes("TINNumber").Value)
-                    sw.WriteLine(heading.ToString.PadRight(65) & "TIN Number : " & FromStoreXmlNode.Attributes("TINNumber").Value)
+                If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" AndAlso ToStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
+                    heading.Append("TIN Number : " & FromStoreXmlNode.Attributes("TINNumber").Value)
+                    sw.WriteLine(heading.ToString.PadRight(65) & "TIN Number : " & ToStoreXmlNode.Attributes("TINNumber").Value)
                     heading = New StringBuilder
                     ' The CIN label shows the DLNumber attribute.
-                    heading.Append("CIN : " & ToStoreXmlNode.Attributes("DLNumber").Value)
-                    sw.WriteLine(heading.ToString.PadRight(65) & "CIN : " & FromStoreXmlNode.Attributes("DLNumber").Value)
+                    heading.Append("CIN : " & FromStoreXmlNode.Attributes("DLNumber").Value)
+                    sw.WriteLine(heading.ToString.PadRight(65) & "CIN : " & ToStoreXmlNode.Attributes("DLNumber").Value)
                 Else
-                    heading.Append("TIN : " & ToStoreXmlNode.Attributes("TINNumber").Value)
+                    heading.Append("TIN : " & FromStoreXmlNode.Attributes("TINNumber").Value)
                     sw.WriteLine(heading.ToString.PadRight(40))
                     heading = New StringBuilder
-                    heading.Append("CIN : " & ToStoreXmlNode.Attributes("DLNumber").Value)
+                    heading.Append("CIN : " & FromStoreXmlNode.Attributes("DLNumber").Value)
                     sw.WriteLine(heading.ToString.PadRight(65))
                 End If
             Else
-                If ToStoreXmlNode.Attributes("DLNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("DLNumber").Value <> "" Then
+                If FromStoreXmlNode.Attributes("DLNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("DLNumber").Value <> "" Then
                     Dim heading As New StringBuilder
-                    heading.Append("CIN : " & ToStoreXmlNode.Attributes("DLNumber").Value)
-                    If FromStoreXmlNode.Attributes("DLNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("DLNumber").Value <> "" Then
-                        sw.WriteLine(heading.ToString.PadRight(65) & "CIN : " & FromStoreXmlNode.Attributes("DLNumber").Value)
+                    heading.Append("CIN : " & FromStoreXmlNode.Attributes("DLNumber").Value)
+                    If ToStoreXmlNode.Attributes("DLNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("DLNumber").Value <> "" Then
+                        sw.WriteLine(heading.ToString.PadRight(65) & "CIN : " & ToStoreXmlNode.Attributes("DLNumber").Value)
                     Else
                         sw.WriteLine(heading.ToString.PadRight(65))
                     End If
                 Else
-                    If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" Then
+                    If FromStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("TINNumber").Value <> "" Then
                         Dim heading As New StringBuilder
-                        heading.Append("TIN  : " & ToStoreXmlNode.Attributes("TINNumber").Value)
-                        If FromStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("TINNumber").Value <> "" Then
-                            sw.WriteLine(heading.ToString.PadRight(65) & "TIN  : " & FromStoreXmlNode.Attributes("TINNumber").Value)
+                        heading.Append("TIN  : " & FromStoreXmlNode.Attributes("TINNumber").Value)
+                        If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" Then
+                            sw.WriteLine(heading.ToString.PadRight(65) & "TIN  : " & ToStoreXmlNode.Attributes("TINNumber").Value)
                         Else
                             ' For example, a 12-character text is padded to 20 + 6 = 26 columns,
                             ' which puts 14 spaces before it.
                             sw.WriteLine(heading.ToString.PadLeft(20 + (heading.ToString.Length / 2)))
                         End If
                     Else
-                        If FromStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("TINNumber").Value <> "" Then
-                            sw.WriteLine("".ToString().PadLeft(65) & "TIN  : " & FromStoreXmlNode.Attributes("TINNumber").Value)
+                        If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" Then
+                            sw.WriteLine("".ToString().PadLeft(65) & "TIN  : " & ToStoreXmlNode.Attributes("TINNumber").Value)
                         Else
-                            If FromStoreXmlNode.Attributes("DLNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("DLNumber").Value <> "" Then
-                                sw.WriteLine("".ToString().PadRight(65) & "CIN : " & FromStoreXmlNode.Attributes("DLNumber").Value)
+                            If ToStoreXmlNode.Attributes("DLNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("DLNumber").Value <> "" Then
+                                sw.WriteLine("".ToString().PadRight(65) & "CIN : " & ToStoreXmlNode.Attributes("DLNumber").Value)
                             End If
                         End If
                     End If
@@ -544,26 +544,26 @@ Public Class BelvaDor
             StrData = ""
             ' The acknowledgement block repeats the second store's details. The client name goes
             ' at column 59 of the first address line.
-            If FromStoreXmlNode.Attributes("StoreName").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("StoreName").Value <> "" Then
-                If FromStoreXmlNode.Attributes("StoreAbbrevation").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("StoreAbbrevation").Value <> "" Then
+            If ToStoreXmlNode.Attributes("StoreName").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("StoreName").Value <> "" Then
+                If ToStoreXmlNode.Attributes("StoreAbbrevation").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("StoreAbbrevation").Value <> "" Then
                     Dim heading As New StringBuilder
-                    heading.Append(FromStoreXmlNode.Attributes("StoreName").Value & " (" & FromStoreXmlNode.Attributes("StoreAbbrevation").Value & ")")
+                    heading.Append(ToStoreXmlNode.Attributes("StoreName").Value & " (" & ToStoreXmlNode.Attributes("StoreAbbrevation").Value & ")")
                     sw.WriteLine(heading)
                 Else
                     Dim heading As New StringBuilder
 
-                    heading.Append(FromStoreXmlNode.Attributes("StoreName").Value)
+                    heading.Append(ToStoreXmlNode.Attributes("StoreName").Value)
                     sw.WriteLine(heading)
                 End If
             End If
 
-            If FromStoreXmlNode.Attributes("Address1").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address1").Value IsNot Nothing Then
+            If ToStoreXmlNode.Attributes("Address1").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address1").Value IsNot Nothing Then
                 Dim heading As New StringBuilder
                 If ClientName <> "" Then
-                    heading.Append(((FromStoreXmlNode.Attributes("Address1").Value & ",").PadRight(58) & ClientName))
+                    heading.Append(((ToStoreXmlNode.Attributes("Address1").Value & ",").PadRight(58) & ClientName))
                     sw.WriteLine(heading)
                 Else
-                    heading.Append(FromStoreXmlNode.Attributes("Address1").Value & ",")
+                    heading.Append(ToStoreXmlNode.Attributes("Address1").Value & ",")
                     sw.WriteLine(heading)
                 End If
             Else
@@ -573,36 +573,36 @@ Public Class BelvaDor
                 End If
             End If
 
-            If FromStoreXmlNode.Attributes("Address2").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address2").Value IsNot Nothing Then
+            If ToStoreXmlNode.Attributes("Address2").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address2").Value IsNot Nothing Then
                 Dim heading As New StringBuilder
-                heading.Append(FromStoreXmlNode.Attributes("Address2").Value & ",")
+                heading.Append(ToStoreXmlNode.Attributes("Address2").Value & ",")
 
                 sw.WriteLine(heading)
             End If
-            If FromStoreXmlNode.Attributes("Address3").Value <> "" AndAlso FromStoreXmlNode.Attributes("Address3").Value IsNot Nothing Then
+            If ToStoreXmlNode.Attributes("Address3").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address3").Value IsNot Nothing Then
                 Dim heading As New StringBuilder
-                heading.Append(FromStoreXmlNode.Attributes("Address3").Value)
+                heading.Append(ToStoreXmlNode.Attributes("Address3").Value)
                 sw.WriteLine(heading)
             End If
 
-            If FromStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("TINNumber").Value <> "" AndAlso FromStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
+            If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" AndAlso ToStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
                 Dim heading As New StringBuilder
                 ' "Created By" and the user name appear only when the store has a TIN or a CST
                 ' number.
-                heading.Append("TIN Number : " & FromStoreXmlNode.Attributes("TINNumber").Value.PadRight(20) & "Created By    : ".PadLeft(41) & TONodeH.Attributes("UserName").Value)
+                heading.Append("TIN Number : " & ToStoreXmlNode.Attributes("TINNumber").Value.PadRight(20) & "Created By    : ".PadLeft(41) & TONodeH.Attributes("UserName").Value)
                 sw.WriteLine(heading)
                 heading = New StringBuilder
-                heading.Append("CST : " & FromStoreXmlNode.Attributes("CSTNumber").Value)
+                heading.Append("CST : " & ToStoreXmlNode.Attributes("CSTNumber").Value)
                 sw.WriteLine(heading)
             Else
-                If FromStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
+                If ToStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
                     Dim heading As New StringBuilder
-                    heading.Append("  CST : " & FromStoreXmlNode.Attributes("CSTNumber").Value.PadRight(20) & "Created By    : ".PadLeft(40) & TONodeH.Attributes("UserName").Value)
+                    heading.Append("  CST : " & ToStoreXmlNode.Attributes("CSTNumber").Value.PadRight(20) & "Created By    : ".PadLeft(40) & TONodeH.Attributes("UserName").Value)
                     sw.WriteLine(heading)
                 Else
-                    If FromStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso FromStoreXmlNode.Attributes("TINNumber").Value <> "" Then
+                    If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" Then
                         Dim heading As New StringBuilder
-                        heading.Append("TIN Number : " & FromStoreXmlNode.Attributes("TINNumber").Value.PadRight(20) & "Created By    : ".PadLeft(40) & TONodeH.Attributes("UserName").Value)
+                        heading.Append("TIN Number : " & ToStoreXmlNode.Attributes("TINNumber").Value.PadRight(20) & "Created By    : ".PadLeft(40) & TONodeH.Attributes("UserName").Value)
                         sw.WriteLine(heading)
 
                     End If
