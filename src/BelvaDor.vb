@@ -136,23 +136,16 @@ Public Class BelvaDor
 
         Dim i As Integer
 
-        Dim FromToStrDesc As String
-        Dim Parentfolder, ClientName, Quantity As String
+        Dim Parentfolder, ClientName As String
 
         Dim heading2 As New StringBuilder
-        Dim ClientAddress As String
-        Dim GetStoreName As String
-        Dim ToDate As String
         Dim FTI_ As String = "1"
         Dim row As XmlNode = Nothing
-        Dim rowXMLdoc1 As XmlDocument = Nothing
-        Dim row1 As XmlNode = Nothing
         Dim confile As FileStream = Nothing
         Dim sw As StreamWriter = Nothing
         ' Page width in characters. The dash rule, the centring and the wrapping of terms and
         ' address text all use it.
         Dim pagewidth As Integer = 95
-        Dim printAt As Integer
         Dim StrData As String = ""
         Dim DashLine As String = ""
         Dim fl As String = ""
@@ -299,9 +292,9 @@ Public Class BelvaDor
             Else
                 If [Type] <> "" Then
                     If ToStoreXmlNode.Attributes("Address2").Value <> "" AndAlso ToStoreXmlNode.Attributes("Address2").Value IsNot Nothing Then
-                        sw.WriteLine("".PadRight(40) & ChrW(27) & "E" & Chr(1) & [Type].ToString.PadRight(25) & ChrW(27) & "F" & ToStoreXmlNode.Attributes("Address2").Value)
+                        sw.WriteLine("".PadRight(40) & ChrW(27) & "E" & Chr(1) & [Type].PadRight(25) & ChrW(27) & "F" & ToStoreXmlNode.Attributes("Address2").Value)
                     Else
-                        sw.WriteLine(ChrW(27) & "E" & Chr(1) & [Type].ToString.PadLeft(pagewidth / 2 + [Type].ToString.Length / 2) & ChrW(27) & "F")
+                        sw.WriteLine(ChrW(27) & "E" & Chr(1) & [Type].PadLeft(pagewidth / 2 + [Type].Length / 2) & ChrW(27) & "F")
                     End If
                 End If
             End If
@@ -438,10 +431,10 @@ Public Class BelvaDor
                         End If
                     Else
                         If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" Then
-                            sw.WriteLine("".ToString().PadLeft(65) & "TIN  : " & ToStoreXmlNode.Attributes("TINNumber").Value)
+                            sw.WriteLine("".PadLeft(65) & "TIN  : " & ToStoreXmlNode.Attributes("TINNumber").Value)
                         Else
                             If ToStoreXmlNode.Attributes("DLNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("DLNumber").Value <> "" Then
-                                sw.WriteLine("".ToString().PadRight(65) & "CIN : " & ToStoreXmlNode.Attributes("DLNumber").Value)
+                                sw.WriteLine("".PadRight(65) & "CIN : " & ToStoreXmlNode.Attributes("DLNumber").Value)
                             End If
                         End If
                     End If
@@ -451,7 +444,6 @@ Public Class BelvaDor
             sw.WriteLine(DashLine)
 
             RowNo = "9"
-            StrData = ""
             StrData = "Transfer Out No:".PadRight(20)
             ' Series and number are joined without a separator, in the same way as the file name.
             StrData = StrData & (Print_TransactionSeries & Print_TransactionNumber).PadRight(45)
@@ -487,7 +479,6 @@ Public Class BelvaDor
 
 
 
-            Dim GrossAmount As Double
             For Each row In TONode
 
                 ' Each field but the last, the amount, is cut with Left before padding so a long
@@ -507,7 +498,6 @@ Public Class BelvaDor
             sw.WriteLine(StrData)
             sw.WriteLine(DashLine)
             sw.WriteLine("")
-            StrData = ""
             StrData = "Total".PadRight(71)
 
 
@@ -519,11 +509,9 @@ Public Class BelvaDor
             ' "Total" fills 71 columns, the quantity 5 and the amount 18, so the amount ends at
             ' column 94. For example, 12345.5 prints as "12,345.50". A quantity wider than 5
             ' characters is not cut and shifts the amount to the right.
-            StrData = StrData & Format(TotalQty, "###0.00").ToString.PadLeft(5)
+            StrData = StrData & Format(TotalQty, "###0.00").PadLeft(5)
             Dim DataSet_AccessCard As New DataSet("ProductDetail")
-            Dim fileReader As System.IO.StringReader
-            fileReader = New System.IO.StringReader(TODoc)
-            DataSet_AccessCard.ReadXml(fileReader)
+            DataSet_AccessCard.ReadXml(New System.IO.StringReader(TODoc))
             Dim nettotal As Double = 0
             Dim counter As Integer
             If DataSet_AccessCard.Tables.Count > 0 Then
@@ -533,15 +521,13 @@ Public Class BelvaDor
                     End If
                 Next
             End If
-            StrData = StrData & Format(nettotal, "##,##0.00").ToString.PadLeft(18)
+            StrData = StrData & Format(nettotal, "##,##0.00").PadLeft(18)
             sw.WriteLine(ChrW(27) & "E" & Chr(1) & StrData & ChrW(27) & "F")
             sw.WriteLine(DashLine)
 
-            StrData = ""
             StrData = "ACKNOWLEDGEMENT"
 
             sw.WriteLine(ChrW(27) & "E" & Chr(1) & StrData & ChrW(27) & "F")
-            StrData = ""
             ' The acknowledgement block repeats the second store's details. The client name goes
             ' at column 59 of the first address line.
             If ToStoreXmlNode.Attributes("StoreName").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("StoreName").Value <> "" Then
@@ -612,7 +598,6 @@ Public Class BelvaDor
             sw.WriteLine("")
             sw.WriteLine("Checked By    :".PadLeft(73))
             sw.WriteLine("")
-            StrData = ""
             StrData = "TAX BREAKUP:"
             sw.Write(ChrW(27) & "E" & Chr(1) & StrData & ChrW(27) & "F" & vbNewLine)
 
@@ -640,12 +625,12 @@ Public Class BelvaDor
             End If
             If TermFileName <> "" Then
                 Dim tt() As String
-                Using fileReader1 As New IO.StreamReader((TermFileName))
+                Using fileReader1 As New IO.StreamReader(TermFileName)
                     ' CRLF line ends become a carriage return followed by a space here. Split
                     ' receives a one-character separator, the carriage return, so every line after
                     ' the first starts with one space. The loop below drops that single leading
                     ' space.
-                    tt = fileReader1.ReadToEnd.Replace(ChrW(10), " ").ToString.Split(ControlChars.CrLf)
+                    tt = fileReader1.ReadToEnd.Replace(ChrW(10), " ").Split(ControlChars.CrLf)
                 End Using
 
                 For Each strt As String In tt
@@ -664,15 +649,12 @@ Public Class BelvaDor
                 Next
             End If
 
-            ' fl is reused for the footer text from the TOutFooterMsg option, since the file path
-            ' is no longer needed.
-            fl = GetOptionValue4ParamKey("TOutFooterMsg", Print_StoreCode, con, Nothing)
-            sw.WriteLine(fl)
+            sw.WriteLine(GetOptionValue4ParamKey("TOutFooterMsg", Print_StoreCode, con, Nothing))
 
             If HOAddress <> "" Then
                 Dim terms() As String
-                Using filereader2 As New IO.StreamReader((HOAddress))
-                    terms = filereader2.ReadToEnd.Replace(ChrW(10), " ").ToString.Split(ControlChars.CrLf)
+                Using filereader2 As New IO.StreamReader(HOAddress)
+                    terms = filereader2.ReadToEnd.Replace(ChrW(10), " ").Split(ControlChars.CrLf)
                 End Using
 
                 For Each strt As String In terms
@@ -703,6 +685,6 @@ Public Class BelvaDor
             If con IsNot Nothing Then con.Close()
         End Try
         ' "1" means success; any other value is the error text built in the Catch.
-        Return FTI_.ToString
+        Return FTI_
     End Function
 End Class
