@@ -139,7 +139,7 @@ Public Class BelvaDor
         Dim Parentfolder, ClientName As String
 
         Dim heading2 As New StringBuilder
-        Dim FTI_ As String = "1"
+        Dim Result As String = "1"
         Dim row As XmlNode = Nothing
         Dim confile As FileStream = Nothing
         Dim sw As StreamWriter = Nothing
@@ -148,11 +148,11 @@ Public Class BelvaDor
         Dim pagewidth As Integer = 95
         Dim StrData As String = ""
         Dim DashLine As String = ""
-        Dim fl As String = ""
+        Dim PrintFileName As String = ""
         Dim AlignLine As String = ""
-        ' RowNo records the last stage reached and is appended to any error message, so the stage
+        ' Stage records the last stage reached and is appended to any error message, so the stage
         ' numbers set below show where a failure happened.
-        Dim RowNo As String = "1"
+        Dim Stage As String = "1"
 
         Dim con As SqlClient.SqlConnection = GetConnection()
         ' The connection is opened before the Try. A failure to open therefore propagates to the
@@ -160,7 +160,7 @@ Public Class BelvaDor
         If con.State <> ConnectionState.Open Then con.Open()
         Try
 
-            RowNo = "3"
+            Stage = "3"
             For i = 1 To pagewidth
                 DashLine = DashLine & "-"
             Next
@@ -173,7 +173,7 @@ Public Class BelvaDor
             ClientName = Shopaid.Data4Sql.Setup.GetClientName(con)
 
 
-            RowNo = "4"
+            Stage = "4"
             Dim HtToParameter As New System.Collections.Hashtable
             HtToParameter.Add("ToDate", Print_TransactionDate)
             HtToParameter.Add("ToNumber", Print_TransactionNumber)
@@ -185,19 +185,19 @@ Public Class BelvaDor
             Dim TODocHXMLdoc As New XmlDocument
             TODocHXMLdoc.LoadXml(TODocH)
             ' The "//" path searches the whole document, so the node is found at any depth.
-            Dim TONodeH As XmlNode = TODocHXMLdoc.DocumentElement.SelectSingleNode("//TransferOutCopy/TransferOut")
+            Dim TOHeaderNode As XmlNode = TODocHXMLdoc.DocumentElement.SelectSingleNode("//TransferOutCopy/TransferOut")
 
-            RowNo = "5"
+            Stage = "5"
 
             Dim TODoc As String = Web.Util4TOPrint.ToPrintHelper.GetTransferOutCopyDetail4Print(con, HtToParameter, 0, Precision, precision4qty)
 
             Dim TODocXMLdoc As New XmlDocument
             TODocXMLdoc.LoadXml(TODoc)
             ' Each TransferOutDetail node becomes one item line.
-            Dim TONode As XmlNodeList = TODocXMLdoc.DocumentElement.SelectNodes("//TransferOutDetails/TransferOutDetail")
+            Dim TODetailNodes As XmlNodeList = TODocXMLdoc.DocumentElement.SelectNodes("//TransferOutDetails/TransferOutDetail")
 
 
-            RowNo = "6"
+            Stage = "6"
             Dim FromStoreXML As String = Web.eshopaidTransferoutFormats.TransferoutHelper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", CStr(Print_StoreCode))
             Dim FromStoreXMLdoc As XmlDocument
             ' Any reply without a StoreDetails element is treated as error text and thrown with
@@ -222,14 +222,14 @@ Public Class BelvaDor
             End If
             Dim ToStoreXmlNode As XmlNode = ToStoreXMLdoc.SelectSingleNode("//StoreDetails/Store")
 
-            RowNo = "7"
+            Stage = "7"
             If System.IO.Directory.Exists(Print_FilePath) = False Then System.IO.Directory.CreateDirectory(Print_FilePath)
             ' The file is named from the series and number: series "TO" and number 15 give
             ' "TO15.Txt". FileMode.Create overwrites an earlier print of the same document.
-            fl = Print_FilePath & "\" & Print_TransactionSeries & Print_TransactionNumber & ".Txt"
-            confile = New FileStream(fl, System.IO.FileMode.Create, FileAccess.Write, FileShare.Write)
+            PrintFileName = Print_FilePath & "\" & Print_TransactionSeries & Print_TransactionNumber & ".Txt"
+            confile = New FileStream(PrintFileName, System.IO.FileMode.Create, FileAccess.Write, FileShare.Write)
             sw = New StreamWriter(confile)
-            RowNo = "8"
+            Stage = "8"
             If ClientName <> "" Then
                 AlignLine = AlignLine & DashLine & vbNewLine
                 ' ESC E and ESC F switch emphasized printing on and off on ESC/P printers, so each
@@ -443,17 +443,17 @@ Public Class BelvaDor
 
             sw.WriteLine(DashLine)
 
-            RowNo = "9"
+            Stage = "9"
             StrData = "Transfer Out No:".PadRight(20)
             ' Series and number are joined without a separator, in the same way as the file name.
             StrData = StrData & (Print_TransactionSeries & Print_TransactionNumber).PadRight(45)
             StrData = StrData & "Date :".PadRight(8)
-            StrData = StrData & (TONodeH.Attributes("TransferOutDate").Value).PadRight(12)
+            StrData = StrData & (TOHeaderNode.Attributes("TransferOutDate").Value).PadRight(12)
 
             sw.WriteLine(StrData)
             sw.WriteLine(DashLine)
 
-            RowNo = "10"
+            Stage = "10"
             StrData = ""
 
 
@@ -474,12 +474,12 @@ Public Class BelvaDor
             sw.WriteLine(DashLine)
 
 
-            RowNo = "11"
+            Stage = "11"
             StrData = ""
 
 
 
-            For Each row In TONode
+            For Each row In TODetailNodes
 
                 ' Each field but the last, the amount, is cut with Left before padding so a long
                 ' value cannot shift later columns. Every row ends with a newline inside StrData,
@@ -505,19 +505,19 @@ Public Class BelvaDor
             ' amount total is summed again from the detail XML through the tables ReadXml infers
             ' from it, and rows with an empty GrossAmount are skipped. An empty detail list infers
             ' no table, and the total is 0.
-            Dim TotalQty As Double = CDbl(TONodeH.Attributes("NetQuantity").Value)
+            Dim TotalQty As Double = CDbl(TOHeaderNode.Attributes("NetQuantity").Value)
             ' "Total" fills 71 columns, the quantity 5 and the amount 18, so the amount ends at
             ' column 94. For example, 12345.5 prints as "12,345.50". A quantity wider than 5
             ' characters is not cut and shifts the amount to the right.
             StrData = StrData & Format(TotalQty, "###0.00").PadLeft(5)
-            Dim DataSet_AccessCard As New DataSet("ProductDetail")
-            DataSet_AccessCard.ReadXml(New System.IO.StringReader(TODoc))
+            Dim DetailDataSet As New DataSet("ProductDetail")
+            DetailDataSet.ReadXml(New System.IO.StringReader(TODoc))
             Dim nettotal As Double = 0
             Dim counter As Integer
-            If DataSet_AccessCard.Tables.Count > 0 Then
-                For counter = 0 To DataSet_AccessCard.Tables(0).Rows.Count - 1
-                    If DataSet_AccessCard.Tables(0).Rows(counter).Item("GrossAmount").ToString <> "" Then
-                        nettotal = nettotal + DataSet_AccessCard.Tables(0).Rows(counter).Item("GrossAmount")
+            If DetailDataSet.Tables.Count > 0 Then
+                For counter = 0 To DetailDataSet.Tables(0).Rows.Count - 1
+                    If DetailDataSet.Tables(0).Rows(counter).Item("GrossAmount").ToString <> "" Then
+                        nettotal = nettotal + DetailDataSet.Tables(0).Rows(counter).Item("GrossAmount")
                     End If
                 Next
             End If
@@ -575,7 +575,7 @@ Public Class BelvaDor
                 Dim heading As New StringBuilder
                 ' "Created By" and the user name appear only when the store has a TIN or a CST
                 ' number.
-                heading.Append("TIN Number : " & ToStoreXmlNode.Attributes("TINNumber").Value.PadRight(20) & "Created By    : ".PadLeft(41) & TONodeH.Attributes("UserName").Value)
+                heading.Append("TIN Number : " & ToStoreXmlNode.Attributes("TINNumber").Value.PadRight(20) & "Created By    : ".PadLeft(41) & TOHeaderNode.Attributes("UserName").Value)
                 sw.WriteLine(heading)
                 heading = New StringBuilder
                 heading.Append("CST : " & ToStoreXmlNode.Attributes("CSTNumber").Value)
@@ -583,12 +583,12 @@ Public Class BelvaDor
             Else
                 If ToStoreXmlNode.Attributes("CSTNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("CSTNumber").Value <> "" Then
                     Dim heading As New StringBuilder
-                    heading.Append("  CST : " & ToStoreXmlNode.Attributes("CSTNumber").Value.PadRight(20) & "Created By    : ".PadLeft(40) & TONodeH.Attributes("UserName").Value)
+                    heading.Append("  CST : " & ToStoreXmlNode.Attributes("CSTNumber").Value.PadRight(20) & "Created By    : ".PadLeft(40) & TOHeaderNode.Attributes("UserName").Value)
                     sw.WriteLine(heading)
                 Else
                     If ToStoreXmlNode.Attributes("TINNumber").Value IsNot Nothing AndAlso ToStoreXmlNode.Attributes("TINNumber").Value <> "" Then
                         Dim heading As New StringBuilder
-                        heading.Append("TIN Number : " & ToStoreXmlNode.Attributes("TINNumber").Value.PadRight(20) & "Created By    : ".PadLeft(40) & TONodeH.Attributes("UserName").Value)
+                        heading.Append("TIN Number : " & ToStoreXmlNode.Attributes("TINNumber").Value.PadRight(20) & "Created By    : ".PadLeft(40) & TOHeaderNode.Attributes("UserName").Value)
                         sw.WriteLine(heading)
 
                     End If
@@ -604,14 +604,14 @@ Public Class BelvaDor
             StrData = ""
             ' A zero VAT total leaves an empty line here. Otherwise the rows' rates are listed
             ' once each, joined by "/".
-            If CDbl(TONodeH.Attributes("TotVat").Value) <> 0 Then
-                StrData = String.Join("/", TONode.Cast(Of XmlNode).Select(Function(n) n.Attributes("TaxPercentage").Value).Distinct) & "           : " & TONodeH.Attributes("TotVat").Value
+            If CDbl(TOHeaderNode.Attributes("TotVat").Value) <> 0 Then
+                StrData = String.Join("/", TODetailNodes.Cast(Of XmlNode).Select(Function(n) n.Attributes("TaxPercentage").Value).Distinct) & "           : " & TOHeaderNode.Attributes("TotVat").Value
             End If
             sw.WriteLine(StrData)
             sw.WriteLine("")
             sw.WriteLine("Goods received in good condition")
-            If TONodeH.Attributes("Remarks").Value <> "" Then
-                sw.WriteLine("Remarks :" & TONodeH.Attributes("Remarks").Value)
+            If TOHeaderNode.Attributes("Remarks").Value <> "" Then
+                sw.WriteLine("Remarks :" & TOHeaderNode.Attributes("Remarks").Value)
             End If
             sw.WriteLine("")
             ' Both text files are optional and are looked up with MapPath. This must therefore run
@@ -624,26 +624,26 @@ Public Class BelvaDor
                 HOAddress = System.Web.HttpContext.Current.Server.MapPath("/shopaid/transferoutpages/transferouts/Address.txt")
             End If
             If TermFileName <> "" Then
-                Dim tt() As String
-                Using fileReader1 As New IO.StreamReader(TermFileName)
+                Dim termLines() As String
+                Using termReader As New IO.StreamReader(TermFileName)
                     ' CRLF line ends become a carriage return followed by a space here. Split
                     ' receives a one-character separator, the carriage return, so every line after
                     ' the first starts with one space. The loop below drops that single leading
                     ' space.
-                    tt = fileReader1.ReadToEnd.Replace(ChrW(10), " ").Split(ControlChars.CrLf)
+                    termLines = termReader.ReadToEnd.Replace(ChrW(10), " ").Split(ControlChars.CrLf)
                 End Using
 
-                For Each strt As String In tt
-                    If strt.Length > pagewidth Then
+                For Each line As String In termLines
+                    If line.Length > pagewidth Then
                         ' Lines wider than the page are cut into page-width pieces with the
                         ' 1-based Mid. A 200-character line prints as pieces of 95, 95 and 10
                         ' characters, and these pieces keep any leading space.
-                        For chunkStart As Integer = 1 To strt.Length Step pagewidth
-                            sw.WriteLine(Mid(strt, chunkStart, pagewidth))
+                        For chunkStart As Integer = 1 To line.Length Step pagewidth
+                            sw.WriteLine(Mid(line, chunkStart, pagewidth))
                         Next
                     Else
-                        If strt.Length > 0 Then
-                            sw.WriteLine(IIf(strt.Substring(0, 1) = " ", strt.Substring(1, strt.Length - 1), strt))
+                        If line.Length > 0 Then
+                            sw.WriteLine(IIf(line.Substring(0, 1) = " ", line.Substring(1, line.Length - 1), line))
                         End If
                     End If
                 Next
@@ -652,19 +652,19 @@ Public Class BelvaDor
             sw.WriteLine(GetOptionValue4ParamKey("TOutFooterMsg", Print_StoreCode, con, Nothing))
 
             If HOAddress <> "" Then
-                Dim terms() As String
-                Using filereader2 As New IO.StreamReader(HOAddress)
-                    terms = filereader2.ReadToEnd.Replace(ChrW(10), " ").Split(ControlChars.CrLf)
+                Dim addressLines() As String
+                Using addressReader As New IO.StreamReader(HOAddress)
+                    addressLines = addressReader.ReadToEnd.Replace(ChrW(10), " ").Split(ControlChars.CrLf)
                 End Using
 
-                For Each strt As String In terms
-                    If strt.Length > pagewidth Then
-                        For chunkStart As Integer = 1 To strt.Length Step pagewidth
-                            sw.WriteLine(Mid(strt, chunkStart, pagewidth))
+                For Each line As String In addressLines
+                    If line.Length > pagewidth Then
+                        For chunkStart As Integer = 1 To line.Length Step pagewidth
+                            sw.WriteLine(Mid(line, chunkStart, pagewidth))
                         Next
                     Else
-                        If strt.Length > 0 Then
-                            sw.WriteLine(IIf(strt.Substring(0, 1) = " ", strt.Substring(1, strt.Length - 1), strt))
+                        If line.Length > 0 Then
+                            sw.WriteLine(IIf(line.Substring(0, 1) = " ", line.Substring(1, line.Length - 1), line))
                         End If
                     End If
                 Next
@@ -675,9 +675,9 @@ Public Class BelvaDor
 
             sw.WriteLine("Received By   :".PadLeft(73))
             sw.WriteLine("Signature     :".PadLeft(73))
-            sw.WriteLine("Date          :".PadLeft(73) & TONodeH.Attributes("TransferOutDate").Value)
+            sw.WriteLine("Date          :".PadLeft(73) & TOHeaderNode.Attributes("TransferOutDate").Value)
         Catch x As Exception
-            FTI_ = x.Message & " - Error In BellalorTO DotMatrix Print : " & RowNo
+            Result = x.Message & " - Error In BellalorTO DotMatrix Print : " & Stage
         Finally
             ' The writer is closed before its stream so buffered text reaches the file first.
             If sw IsNot Nothing Then sw.Close()
@@ -685,6 +685,6 @@ Public Class BelvaDor
             If con IsNot Nothing Then con.Close()
         End Try
         ' "1" means success; any other value is the error text built in the Catch.
-        Return FTI_
+        Return Result
     End Function
 End Class
